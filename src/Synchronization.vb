@@ -176,7 +176,7 @@ Public Class Synchronization
             dataRow.Item("Source") = Databases(i).Source
             dataRow.Item("Target") = Databases(i).Target
             dataRow.Item("Type") = Databases(i).Type
-            databaseRows.EndEdit()
+            dataRow.EndEdit()
 
             For j As Integer = 0 To Databases(i).Tables.Count - 1
                 Dim tables As New BindingSource(dataSet, "Tables")
@@ -190,17 +190,17 @@ Public Class Synchronization
                 dataRow2.Item("StartRead") = Databases(i).Tables(j).StartRead
                 dataRow2.Item("StartWrite") = Databases(i).Tables(j).StartWrite
                 dataRow2.Item("Maximum") = Databases(i).Tables(j).Maximum
-                tables.EndEdit()
+                dataRow2.EndEdit()
 
                 For k As Integer = 0 To Databases(i).Tables(j).Fields.Count - 1
                     Dim fields As New BindingSource(dataSet, "Fields")
                     Dim dataRow3 As DataRowView = fields.AddNew()
-                    ' After AddNew and EndEdit, Position is the index of the new row in the whole
-                    ' "Fields" table. This makes the stored "Table" value a file-wide index, which
+                    ' After EndEdit the new row is the last of the whole "Tables" table, so Count - 1
+                    ' is its index. This makes the stored "Table" value a file-wide index, which
                     ' matches how the constructor compares it with tableIndex. For example, if
                     ' database 0 has two tables, the first table of database 1 is stored as Table
                     ' index 2.
-                    dataRow3.Item("Table") = tables.Position
+                    dataRow3.Item("Table") = tables.Count - 1
                     dataRow3.Item("Source") = Databases(i).Tables(j).Fields(k).Source
                     dataRow3.Item("Target") = Databases(i).Tables(j).Fields(k).Target
                     dataRow3.Item("Mode") = Databases(i).Tables(j).Fields(k).Mode
@@ -208,28 +208,28 @@ Public Class Synchronization
                     dataRow3.Item("Minimum") = Databases(i).Tables(j).Fields(k).Minimum
                     dataRow3.Item("Maximum") = Databases(i).Tables(j).Fields(k).Maximum
                     dataRow3.Item("NullValue") = Databases(i).Tables(j).Fields(k).NullValue
-                    fields.EndEdit()
+                    dataRow3.EndEdit()
 
                     If Databases(i).Tables(j).Fields(k).Related IsNot Nothing Then
                         Dim relations As New BindingSource(dataSet, "Relations")
                         Dim dataRow4 As DataRowView = relations.AddNew()
-                        dataRow4.Item("Field") = fields.Position
+                        dataRow4.Item("Field") = fields.Count - 1
                         dataRow4.Item("Table") = Databases(i).Tables(j).Fields(k).Related.Table
                         dataRow4.Item("Filter") = Databases(i).Tables(j).Fields(k).Related.Filter
                         dataRow4.Item("Search") = Databases(i).Tables(j).Fields(k).Related.Search
                         dataRow4.Item("Type") = Databases(i).Tables(j).Fields(k).Related.Type
                         dataRow4.Item("Key") = Databases(i).Tables(j).Fields(k).Related.Key
                         dataRow4.Item("NullValue") = Databases(i).Tables(j).Fields(k).Related.NullValue
-                        relations.EndEdit()
+                        dataRow4.EndEdit()
 
                         For z As Integer = 0 To Databases(i).Tables(j).Fields(k).Related.NewRelationDefaultValues.Count - 1
                             Dim newRelationDefaultValues As New BindingSource(dataSet, "NewRelationDefaultValues")
                             Dim dataRow5 As DataRowView = newRelationDefaultValues.AddNew()
-                            dataRow5.Item("Relation") = relations.Position
+                            dataRow5.Item("Relation") = relations.Count - 1
                             dataRow5.Item("Target") = Databases(i).Tables(j).Fields(k).Related.NewRelationDefaultValues(z).Target
                             dataRow5.Item("Value") = Databases(i).Tables(j).Fields(k).Related.NewRelationDefaultValues(z).Value
                             dataRow5.Item("Type") = Databases(i).Tables(j).Fields(k).Related.NewRelationDefaultValues(z).Type
-                            newRelationDefaultValues.EndEdit()
+                            dataRow5.EndEdit()
                         Next
                     End If
 
@@ -846,7 +846,7 @@ Public Class Synchronization
                                                                 End Try
                                                             Next
 
-                                                            bindingSourceRelated.EndEdit()
+                                                            newRelatedDataRow.EndEdit()
 
                                                             Dim relatedCommandBuilder As New SqlCommandBuilder(related_adapter)
                                                             relatedCommandBuilder.ConflictOption = ConflictOption.OverwriteChanges
