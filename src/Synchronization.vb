@@ -425,7 +425,7 @@ Public Class Synchronization
                     ' already in the list are skipped, and such fields later receive DBNull.
                     Dim field_list As String = String.Empty
                     For z As Integer = 0 To Databases.Item(i).Tables.Item(j).Fields.Count - 1
-                        If Databases.Item(i).Tables.Item(j).Fields.Item(z).Source <> String.Empty AndAlso field_list.Contains(Databases.Item(i).Tables.Item(j).Fields.Item(z).Source) = False Then
+                        If Databases.Item(i).Tables.Item(j).Fields.Item(z).Source <> String.Empty AndAlso (", " & field_list & ", ").Contains(", " & Databases.Item(i).Tables.Item(j).Fields.Item(z).Source & ", ") = False Then
                             If field_list <> String.Empty Then
                                 field_list &= ", "
                             End If
@@ -667,11 +667,10 @@ Public Class Synchronization
                                                     newValue = newValue.ToString
                                                 End If
                                             Else
-                                                ' IMAGE and UNKNOWN take the selected column at
-                                                ' ordinal z, not the column named by Source. They
-                                                ' skip conversion and limits and replace any
-                                                ' NullValue substitute made above.
-                                                newValue = sourceDataRow(z)
+                                                ' IMAGE and UNKNOWN take the column named by Source
+                                                ' as read. They skip conversion and limits and
+                                                ' replace any NullValue substitute made above.
+                                                newValue = If(full_table.Columns.Contains(Databases.Item(i).Tables.Item(j).Fields(z).Source), sourceDataRow(Databases.Item(i).Tables.Item(j).Fields(z).Source), DBNull.Value)
                                             End If
 
                                             Try
@@ -781,7 +780,7 @@ Public Class Synchronization
                                                             ' Maximum is a character count here. When the result
                                                             ' would exceed it, the combined text is cut to that
                                                             ' length and trimmed.
-                                                            If maxValue > 0 And (tmp_value & newValue.ToString).Length > maxValue Then
+                                                            If maxValue > 0 And (tmp_value & " " & newValue.ToString.Trim).Length > maxValue Then
                                                                 targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = (tmp_value & " " & newValue.ToString).Substring(0, maxValue).Trim
                                                             Else
                                                                 targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = (tmp_value & " " & newValue.ToString.Trim)
