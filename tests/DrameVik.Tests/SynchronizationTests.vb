@@ -179,9 +179,9 @@ Public Class UserStartTests
         RunMySql("DROP TABLE IF EXISTS auto; CREATE TABLE auto (n INT); INSERT INTO auto VALUES (1), (2);")
         RunStandIn("DROP TABLE IF EXISTS auto_t; CREATE TABLE auto_t (id INTEGER PRIMARY KEY, n INT);")
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DrameVik-" & Guid.NewGuid.ToString)
-        My.Computer.FileSystem.CopyDirectory(IO.Path.GetDirectoryName(SettingsFile), folder)
         SaveSettings(NewDatabase(Synchronization.DB_TYPE.MYSQL, MySqlSource, NewTable("auto", "auto_t", NewField("n", "n", "INT"))))
-        IO.File.Move(SettingsFile, IO.Path.Combine(folder, "Sinchronizations.xml"))
+        My.Computer.FileSystem.CopyDirectory(IO.Path.GetDirectoryName(SettingsFile), folder)
+        IO.File.Delete(SettingsFile)
         Using program As Process = Process.Start("mono", """" & IO.Path.Combine(folder, "DrameVik.exe") & """ AutoStart=True AutoClose=True")
             Assert.True(program.WaitForExit(120000), "DrameVik did not close by itself")
         End Using
