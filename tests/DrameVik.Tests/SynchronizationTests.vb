@@ -97,12 +97,6 @@ End Class
 Public Class RuleTests
     Implements IClassFixture(Of RulesRun)
 
-    Private ReadOnly run As SyncRun
-
-    Public Sub New(fixture As RulesRun)
-        run = fixture.Run
-    End Sub
-
     <Fact>
     Public Sub FieldsAreConvertedToTheirTypeWithinMinimumAndMaximumAndNullValue()
         Dim rows As String() = TargetRows("conv_t", "n", "d", "t", "t2", "b", "x")
