@@ -237,9 +237,10 @@ Module TdsServer
                 WriteDone(reply, doneToken, &H10 Or more, Math.Max(reader.RecordsAffected, 0))
                 Return
             End If
+            Dim keys As Integer = If(info.Rows.Count > 0, info.Select("pk > 0").Length, 0)
             Dim columns As New List(Of Column)
             For i As Integer = 0 To reader.FieldCount - 1
-                columns.Add(Describe(reader.GetName(i), reader.GetDataTypeName(i), info))
+                columns.Add(Describe(reader.GetName(i), reader.GetDataTypeName(i), info, keys))
             Next
             WriteMetadata(reply, columns, If(info.Rows.Count > 0, table, String.Empty))
             Dim count As Long = 0
@@ -255,9 +256,8 @@ Module TdsServer
     End Sub
 
     ' SQLite's declared type gives the TDS type; an INTEGER PRIMARY KEY is the key and an identity.
-    Private Function Describe(name As String, declared As String, info As DataTable) As Column
+    Private Function Describe(name As String, declared As String, info As DataTable, keys As Integer) As Column
         Dim column As New Column With {.Name = name}
-        Dim keys As Integer = If(info.Rows.Count > 0, info.Select("pk > 0").Length, 0)
         For Each row As DataRow In info.Rows
             If String.Equals(row("name").ToString, name, StringComparison.OrdinalIgnoreCase) Then
                 declared = row("type").ToString
