@@ -509,11 +509,11 @@ Public Class Synchronization
                                 ' Maximum caps the number of records only when it is positive and
                                 ' smaller than what is available. Example: 120 filtered source
                                 ' rows with StartRead 20 give 50 when Maximum is 50 and 100 when
-                                ' Maximum is 0.
+                                ' Maximum is 0. A StartRead past the last row gives 0.
                                 If Databases.Item(i).Tables.Item(j).Maximum > 0 And Databases.Item(i).Tables.Item(j).Maximum < bindingSource1.Count - startRead Then
                                     records_cnt = Databases.Item(i).Tables.Item(j).Maximum
                                 Else
-                                    records_cnt = bindingSource1.Count - startRead
+                                    records_cnt = Math.Max(bindingSource1.Count - startRead, 0)
                                 End If
 
                                 Dim dbLapsTime As TimeSpan = Now.Subtract(dbStartTime)

@@ -67,16 +67,19 @@ Public Class RulesRun
                  "CREATE TABLE flt (n INT, c VARCHAR(1)); INSERT INTO flt VALUES (1, 'x'), (2, 'y'), (3, 'x');" &
                  "CREATE TABLE rel (n INT, cat VARCHAR(20)); INSERT INTO rel VALUES (1, 'fruit'), (2, 'veg');" &
                  "CREATE TABLE ids (PRODUCT_ID INT, ID INT, A VARCHAR(5), B BLOB); INSERT INTO ids VALUES (10, 20, 'a', x'0102');")
-        RunStandIn("DROP TABLE IF EXISTS conv_t; DROP TABLE IF EXISTS acc_t; DROP TABLE IF EXISTS win_t; DROP TABLE IF EXISTS flt_t; DROP TABLE IF EXISTS rel_t; DROP TABLE IF EXISTS cat; DROP TABLE IF EXISTS ids_t;" &
+        RunStandIn("DROP TABLE IF EXISTS conv_t; DROP TABLE IF EXISTS acc_t; DROP TABLE IF EXISTS win_t; DROP TABLE IF EXISTS past_t; DROP TABLE IF EXISTS flt_t; DROP TABLE IF EXISTS rel_t; DROP TABLE IF EXISTS cat; DROP TABLE IF EXISTS ids_t;" &
                    "CREATE TABLE conv_t (id INTEGER PRIMARY KEY, n INT, d DECIMAL(10,2), t NVARCHAR(20), t2 NVARCHAR(20), dt DATETIME, b BIT, x FLOAT);" &
                    "CREATE TABLE acc_t (id INTEGER PRIMARY KEY, q INT, s NVARCHAR(50), s2 NVARCHAR(50), s6 NVARCHAR(10)); INSERT INTO acc_t VALUES (1, 7, 'abc', 'abc', 'abcde');" &
                    "CREATE TABLE win_t (id INTEGER PRIMARY KEY, n INT); INSERT INTO win_t (n) VALUES (100), (101), (102), (103), (104), (105), (106), (107), (108), (109);" &
+                   "CREATE TABLE past_t (id INTEGER PRIMARY KEY, n INT); INSERT INTO past_t (n) VALUES (100), (101), (102), (103);" &
                    "CREATE TABLE flt_t (id INTEGER PRIMARY KEY, n INT, c NVARCHAR(1), g NVARCHAR(5)); INSERT INTO flt_t (n, g) VALUES (0, 'w'), (0, 'keep'), (0, 'w');" &
                    "CREATE TABLE cat (id INTEGER PRIMARY KEY, name NVARCHAR(20), active BIT); INSERT INTO cat VALUES (7, 'fruit', 1);" &
                    "CREATE TABLE rel_t (id INTEGER PRIMARY KEY, n INT, cat_id INT);" &
                    "CREATE TABLE ids_t (id INTEGER PRIMARY KEY, product_id INT, id2 INT, a NVARCHAR(5), e NVARCHAR(5), img IMAGE);")
         Dim window As Synchronization.Database.Table = NewTable("win", "win_t", NewField("n", "n", "INT"))
         window.StartRead = 1 : window.StartWrite = 2 : window.Maximum = 3
+        Dim pastTheEnd As Synchronization.Database.Table = NewTable("win", "past_t", NewField("n", "n", "INT"))
+        pastTheEnd.StartRead = 8 : pastTheEnd.StartWrite = 1
         Dim filters As Synchronization.Database.Table = NewTable("flt", "flt_t", NewField("n", "n", "INT"), NewField("c", "c"))
         filters.SourceFilter = "c = 'x'" : filters.TargetFilter = "g = 'w'"
         Dim category As Synchronization.Database.Table.Field = NewField("cat", "cat_id")
@@ -87,7 +90,7 @@ Public Class RulesRun
                      NewField("t", "t2", "NVARCHAR", 0, 0, 0, "n/a"), NewField("dt", "dt", "DATETIME", 0, 0, 0, ""), NewField("b", "b", "BIT"), NewField("x", "x", "FLOAT", 0, 1)),
             NewTable("acc", "acc_t", NewField("q", "q", "INT", Synchronization.MODE_TYPE.ADD_VALUE, 0, 10), NewField("s", "s", "NVARCHAR", Synchronization.MODE_TYPE.ADD_VALUE),
                      NewField("s", "s2", "NVARCHAR", Synchronization.MODE_TYPE.STR_ROWS), NewField("f", "s6", "NVARCHAR", Synchronization.MODE_TYPE.ADD_VALUE, 0, 6)),
-            window, filters,
+            window, pastTheEnd, filters,
             NewTable("rel", "rel_t", NewField("n", "n", "INT"), category),
             NewTable("ids", "ids_t", NewField("PRODUCT_ID", "product_id", "INT"), NewField("ID", "id2", "INT"), NewField("A", "a"), NewField("", "e"), NewField("B", "img", "IMAGE"))))
     End Sub
@@ -120,6 +123,8 @@ Public Class RuleTests
     <Fact>
     Public Sub StartReadStartWriteAndMaximumPickTheWindowAndSurplusTargetRowsAreRemoved()
         Assert.Equal({"100", "101", "2", "3", "4"}, TargetRows("win_t", "n"))
+        ' A StartRead past the source's last row copies nothing and empties the window.
+        Assert.Equal({"100"}, TargetRows("past_t", "n"))
     End Sub
 
     <Fact>
