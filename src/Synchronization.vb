@@ -383,6 +383,7 @@ Public Class Synchronization
         ' drops any table not yet written.
         Dim updateThread As New Threading.Thread(AddressOf StartAsync)
         updateThread.IsBackground = True
+        hasStopped = False
         updateThread.Start()
 
     End Sub
@@ -401,7 +402,6 @@ Public Class Synchronization
     ''' </summary>
     Private Sub StartAsync()
 
-        hasStopped = False
         syncInProgress = True
 
         Dim _error As Decimal
