@@ -126,7 +126,7 @@ Public Class FormMain
             BtnSynchronization.Text = "Avvia la Sincronizzazione"
 
             ' A new timer is created on every call made while the synchronizer is inactive. Each
-            ' timer stops itself on its first tick, 10 seconds later.
+            ' timer stops and disposes itself on its first tick, 10 seconds later.
             Dim timerRestoreComponents As New Timer
             AddHandler timerRestoreComponents.Tick, AddressOf TimerRestoreComponents_Tick
             timerRestoreComponents.Interval = 10000
@@ -145,6 +145,8 @@ Public Class FormMain
     Private Sub TimerRestoreComponents_Tick(obj As Object, e As EventArgs)
 
         CType(obj, Timer).Stop()
+        RemoveHandler CType(obj, Timer).Tick, AddressOf TimerRestoreComponents_Tick
+        CType(obj, Timer).Dispose()
 
         ' Checked again because a new run may have started during the wait.
         If Not synchronizer.Active Then
