@@ -404,7 +404,7 @@ Public Class Synchronization
 
         syncInProgress = True
 
-        Dim _error As Decimal
+        Dim progress As Decimal
         Dim _cnt_errors As New Integer
         Dim message As String = ""
         Try
@@ -436,11 +436,11 @@ Public Class Synchronization
                     If hasStopped = False And field_list <> String.Empty Then
                         Try
 
-                            _error = Decimal.Zero
+                            progress = Decimal.Zero
 
-                            ' _error holds the last reported percentage and restarts at zero for
+                            ' progress holds the last reported percentage and restarts at zero for
                             ' each table.
-                            RaiseEvent ProgressChanged(_error, String.Format(MSG_CONNECTING, DB_TYPE_NAMES(Databases.Item(i).Type)))
+                            RaiseEvent ProgressChanged(progress, String.Format(MSG_CONNECTING, DB_TYPE_NAMES(Databases.Item(i).Type)))
                             Dim dbStartTime As DateTime = Now
                             Dim full_table As New DataTable
                             ' ORACL connects through ODBC, so its Source must be an ODBC
@@ -523,7 +523,7 @@ Public Class Synchronization
                                     Threading.Thread.Sleep(TimeSpan.FromMilliseconds(4000) - dbLapsTime)
                                 End If
                                 If hasStopped = False Then
-                                    RaiseEvent ProgressChanged(_error, String.Format(MSG_TABLES, Databases.Item(i).Tables.Item(j).Source, Databases.Item(i).Tables.Item(j).Target))
+                                    RaiseEvent ProgressChanged(progress, String.Format(MSG_TABLES, Databases.Item(i).Tables.Item(j).Source, Databases.Item(i).Tables.Item(j).Target))
                                     ' A further 3-second pause follows the announcement of each
                                     ' table.
                                     Threading.Thread.Sleep(3000)
@@ -935,15 +935,15 @@ Public Class Synchronization
                                         ' For 3 records it goes 33.3, 66.7, 100. An event is
                                         ' raised only when the rounded value changes.
                                         Dim newProgress As Decimal = Math.Round(((100.0 / records_cnt) * (k + 1)), 1, MidpointRounding.ToEven)
-                                        If _error <> newProgress Then
+                                        If progress <> newProgress Then
                                             RaiseEvent ProgressChanged(newProgress, message1 & "  " & String.Format(MSG_RECORD_COPY, (k + 1)))
                                             Threading.Thread.Sleep(10)
                                         End If
-                                        _error = newProgress
+                                        progress = newProgress
 
                                     Catch ex As Exception
                                         _cnt_errors += 1
-                                        RaiseEvent ProgressError(_error, ex.Message)
+                                        RaiseEvent ProgressError(progress, ex.Message)
                                         ' A failed record is counted and reported, followed by a
                                         ' 5-second pause before the next record.
                                         Threading.Thread.Sleep(5000)
@@ -952,7 +952,7 @@ Public Class Synchronization
 
                                 'cancella eventuali elementi rimasti nella tabella di SQl nella partizioone
                                 If bindingSource2.Count - startWrite > records_cnt Then
-                                    RaiseEvent ProgressChanged(_error, MSG_RECORD_DELETE)
+                                    RaiseEvent ProgressChanged(progress, MSG_RECORD_DELETE)
                                     dbStartTime = Now
                                     ' Target rows past the written window are removed from the end
                                     ' backwards, so indices that are still to be visited do not
@@ -977,7 +977,7 @@ Public Class Synchronization
                                 ' this table is dropped. Tables finished earlier have already been
                                 ' written.
                                 If hasStopped = False Then
-                                    RaiseEvent ProgressChanged(_error, String.Format(MSG_SYNC_TABLE, Databases.Item(i).Tables.Item(j).Source) & "  Salvataggio dati in corso...")
+                                    RaiseEvent ProgressChanged(progress, String.Format(MSG_SYNC_TABLE, Databases.Item(i).Tables.Item(j).Source) & "  Salvataggio dati in corso...")
                                     dbStartTime = Now
                                     ' SqlCommandBuilder can only build the UPDATE and DELETE
                                     ' commands when the target's SELECT returns key column
@@ -1003,7 +1003,7 @@ Public Class Synchronization
                             ' A failed table is counted and reported, and the run continues with
                             ' the next table. Any of its changes not yet sent by Update are lost.
                             _cnt_errors += 1
-                            RaiseEvent ProgressError(_error, ex.Message)
+                            RaiseEvent ProgressError(progress, ex.Message)
                             Threading.Thread.Sleep(5000)
                         End Try
                     End If
@@ -1015,7 +1015,7 @@ Public Class Synchronization
             ' An error outside the per-table handler ends the whole run, and it is reported as
             ' cancelled.
             hasStopped = True
-            RaiseEvent ProgressError(_error, ex.Message)
+            RaiseEvent ProgressError(progress, ex.Message)
             Threading.Thread.Sleep(5000)
         Finally
             ' Active is already False when ProgressCompleted is raised.
@@ -1036,7 +1036,7 @@ Public Class Synchronization
             End If
         End If
 
-        RaiseEvent ProgressCompleted(_error, message)
+        RaiseEvent ProgressCompleted(progress, message)
 
     End Sub
 
