@@ -22,12 +22,12 @@ Public Class Synchronization
             Dim databaseRows As New BindingSource(dataSet, "Databases")
             For databaseIndex As Integer = 0 To databaseRows.Count - 1
                 Dim dataRow As DataRowView = databaseRows.Item(databaseIndex)
-                Dim newSychronization As New Synchronization.Database
-                newSychronization.Source = dataRow.Item("Source").ToString
-                newSychronization.Target = dataRow.Item("Target").ToString
-                newSychronization.Type = 0
+                Dim newDatabase As New Synchronization.Database
+                newDatabase.Source = dataRow.Item("Source").ToString
+                newDatabase.Target = dataRow.Item("Target").ToString
+                newDatabase.Type = 0
                 If dataRow.Item("Type") IsNot DBNull.Value Then
-                    newSychronization.Type = dataRow.Item("Type")
+                    newDatabase.Type = dataRow.Item("Type")
                 End If
 
                 If dataSet.Tables.Contains("Tables") Then
@@ -139,14 +139,14 @@ Public Class Synchronization
 
                             ' A table with no fields is dropped.
                             If newTable.Fields.Count > 0 Then
-                                newSychronization.Tables.Add(newTable)
+                                newDatabase.Tables.Add(newTable)
                             End If
                         End If
                     Next
                 End If
 
-                If newSychronization.Tables.Count > 0 Then
-                    Databases.Add(newSychronization)
+                If newDatabase.Tables.Count > 0 Then
+                    Databases.Add(newDatabase)
                 End If
             Next
         End If
