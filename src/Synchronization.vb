@@ -682,8 +682,7 @@ Public Class Synchronization
                                                         ' Accumulation follows the field Type. DATETIME,
                                                         ' IMAGE and unknown types fall through and are
                                                         ' overwritten instead.
-                                                        Dim tmpMode As String = Databases.Item(i).Tables.Item(j).Fields.Item(z).Type
-                                                        If tmpMode = VAR_TYPE_NAMES(VAR_TYPE.BIT) Then
+                                                        If tmpType = VAR_TYPE_NAMES(VAR_TYPE.BIT) Then
                                                             Dim tmp_value As Boolean = False
                                                             Try
                                                                 ' A target value that cannot be converted, such as
@@ -693,7 +692,7 @@ Public Class Synchronization
                                                             Catch
                                                             End Try
                                                             targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = (CBool(newValue) Or tmp_value)
-                                                        ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.INT) Then
+                                                        ElseIf tmpType = VAR_TYPE_NAMES(VAR_TYPE.INT) Then
                                                             ' Nothing for Integer is 0, which is the starting
                                                             ' value when the stored one cannot be read.
                                                             Dim tmp_value As Integer = Nothing
@@ -717,7 +716,7 @@ Public Class Synchronization
                                                             End If
 
                                                             targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = tmp_value
-                                                        ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.DEC) Then
+                                                        ElseIf tmpType = VAR_TYPE_NAMES(VAR_TYPE.DEC) Then
                                                             Dim tmp_value As Decimal = Nothing
                                                             Try
                                                                 tmp_value = CDec(targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target))
@@ -736,7 +735,7 @@ Public Class Synchronization
                                                             End If
 
                                                             targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = tmp_value
-                                                        ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.REAL) Then
+                                                        ElseIf tmpType = VAR_TYPE_NAMES(VAR_TYPE.REAL) Then
                                                             Dim tmp_value As Single = 0.0F
                                                             Try
                                                                 tmp_value = CSng(targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target))
@@ -752,7 +751,7 @@ Public Class Synchronization
                                                             End If
 
                                                             targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = tmp_value
-                                                        ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.FLOAT) Then
+                                                        ElseIf tmpType = VAR_TYPE_NAMES(VAR_TYPE.FLOAT) Then
                                                             Dim tmp_value As Double = 0.0F
                                                             Try
                                                                 tmp_value = CDbl(targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target))
@@ -768,7 +767,7 @@ Public Class Synchronization
                                                             End If
 
                                                             targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target) = tmp_value
-                                                        ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.VCHAR) Then
+                                                        ElseIf tmpType = VAR_TYPE_NAMES(VAR_TYPE.VCHAR) Then
                                                             Dim tmp_value As String = targetDataRow(Databases.Item(i).Tables.Item(j).Fields.Item(z).Target).ToString
                                                             ' STR_ROWS adds a line break before the usual space.
                                                             ' Example: "abc" plus "def" gives "abc def" with
@@ -825,20 +824,20 @@ Public Class Synchronization
                                                                 Try
                                                                     Dim tmp_target As String = Databases.Item(i).Tables.Item(j).Fields(z).Related.NewRelationDefaultValues.Item(q).Target
                                                                     Dim tmp_value As String = Databases.Item(i).Tables.Item(j).Fields(z).Related.NewRelationDefaultValues.Item(q).Value
-                                                                    Dim tmpMode As String = Databases.Item(i).Tables.Item(j).Fields(z).Related.NewRelationDefaultValues.Item(q).Type
-                                                                    If tmpMode = VAR_TYPE_NAMES(VAR_TYPE.BIT) Then
+                                                                    Dim defaultType As String = Databases.Item(i).Tables.Item(j).Fields(z).Related.NewRelationDefaultValues.Item(q).Type
+                                                                    If defaultType = VAR_TYPE_NAMES(VAR_TYPE.BIT) Then
                                                                         newRelatedDataRow.Item(tmp_target) = CBool(tmp_value)
-                                                                    ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.INT) Then
+                                                                    ElseIf defaultType = VAR_TYPE_NAMES(VAR_TYPE.INT) Then
                                                                         newRelatedDataRow.Item(tmp_target) = CInt(tmp_value)
-                                                                    ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.DEC) Then
+                                                                    ElseIf defaultType = VAR_TYPE_NAMES(VAR_TYPE.DEC) Then
                                                                         newRelatedDataRow.Item(tmp_target) = CDec(tmp_value)
-                                                                    ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.REAL) Then
+                                                                    ElseIf defaultType = VAR_TYPE_NAMES(VAR_TYPE.REAL) Then
                                                                         newRelatedDataRow.Item(tmp_target) = CSng(tmp_value)
-                                                                    ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.FLOAT) Then
+                                                                    ElseIf defaultType = VAR_TYPE_NAMES(VAR_TYPE.FLOAT) Then
                                                                         newRelatedDataRow.Item(tmp_target) = CDbl(tmp_value)
-                                                                    ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.DATETIME) Then
+                                                                    ElseIf defaultType = VAR_TYPE_NAMES(VAR_TYPE.DATETIME) Then
                                                                         newRelatedDataRow.Item(tmp_target) = CDate(tmp_value)
-                                                                    ElseIf tmpMode = VAR_TYPE_NAMES(VAR_TYPE.VCHAR) Then
+                                                                    ElseIf defaultType = VAR_TYPE_NAMES(VAR_TYPE.VCHAR) Then
                                                                         newRelatedDataRow.Item(tmp_target) = tmp_value
                                                                     End If
                                                                 Catch
