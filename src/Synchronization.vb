@@ -538,7 +538,7 @@ Public Class Synchronization
                                     Try
                                         Dim sourceDataRow As DataRowView = bindingSource1.Item(k + startRead)
 
-                                        Dim message1 As String = String.Format(MSG_SYNC_TABLE, Databases.Item(i).Tables.Item(j).Source)
+                                        Dim recordMessage As String = String.Format(MSG_SYNC_TABLE, Databases.Item(i).Tables.Item(j).Source)
                                         Dim targetDataRow As DataRowView
                                         ' Rows are matched by position, not by key. Source row k +
                                         ' StartRead overwrites target row k + StartWrite, both
@@ -922,7 +922,7 @@ Public Class Synchronization
                                                 ' the progress text. The remaining fields are still
                                                 ' written and the row is still kept.
                                                 _cnt_errors += 1
-                                                message1 = ex.Message
+                                                recordMessage = ex.Message
                                             End Try
 
                                         Next
@@ -935,7 +935,7 @@ Public Class Synchronization
                                         ' raised only when the rounded value changes.
                                         Dim newProgress As Decimal = Math.Round(((100.0 / records_cnt) * (k + 1)), 1, MidpointRounding.ToEven)
                                         If progress <> newProgress Then
-                                            RaiseEvent ProgressChanged(newProgress, message1 & "  " & String.Format(MSG_RECORD_COPY, (k + 1)))
+                                            RaiseEvent ProgressChanged(newProgress, recordMessage & "  " & String.Format(MSG_RECORD_COPY, (k + 1)))
                                             Threading.Thread.Sleep(10)
                                         End If
                                         progress = newProgress
