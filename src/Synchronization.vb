@@ -73,9 +73,8 @@ Public Class Synchronization
                                         If dataRow3.Item("Mode") IsNot DBNull.Value Then
                                             newField.Mode = dataRow3.Item("Mode")
                                         End If
-                                        ' A missing or unrecognised Type falls back to
-                                        ' VAR_TYPE_NAMES(5), "NVARCHAR".
-                                        newField.Type = VAR_TYPE_NAMES(5)
+                                        ' A missing or unrecognised Type falls back to "NVARCHAR".
+                                        newField.Type = VAR_TYPE_NAMES(VAR_TYPE.VCHAR)
                                         If VAR_TYPE_NAMES.Contains(dataRow3.Item("Type").ToString) Then
                                             newField.Type = dataRow3.Item("Type").ToString
                                         End If
@@ -335,7 +334,6 @@ Public Class Synchronization
 
 #End Region
 
-    Private Const MSG_ As String = ""
     Private Const MSG_COMPLETED As String = "Sincronizzazione completata"
     Private Const MSG_SUCCESS As String = "con successo"
     Private Const MSG_WITH_ERROR As String = "con un errore"
@@ -405,7 +403,7 @@ Public Class Synchronization
         syncInProgress = True
 
         Dim progress As Decimal
-        Dim _cnt_errors As New Integer
+        Dim _cnt_errors As Integer
         Dim message As String = ""
         Try
 
@@ -976,7 +974,7 @@ Public Class Synchronization
                                 ' this table is dropped. Tables finished earlier have already been
                                 ' written.
                                 If hasStopped = False Then
-                                    RaiseEvent ProgressChanged(progress, String.Format(MSG_SYNC_TABLE, Databases.Item(i).Tables.Item(j).Source) & "  Salvataggio dati in corso...")
+                                    RaiseEvent ProgressChanged(progress, String.Format(MSG_SYNC_TABLE, Databases.Item(i).Tables.Item(j).Source) & "  " & MSG_SAVING_DATA)
                                     dbStartTime = Now
                                     ' SqlCommandBuilder can only build the UPDATE and DELETE
                                     ' commands when the target's SELECT returns key column
@@ -1027,9 +1025,9 @@ Public Class Synchronization
         Else
             message = MSG_COMPLETED
             If _cnt_errors = 0 Then
-                message &= " " & "con successo..."
+                message &= " " & MSG_SUCCESS & "..."
             ElseIf _cnt_errors = 1 Then
-                message &= " " & "con un errore..."
+                message &= " " & MSG_WITH_ERROR & "..."
             Else
                 message &= " " & String.Format(MSG_WITH_ERRORS, _cnt_errors) & "..."
             End If
