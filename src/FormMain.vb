@@ -30,9 +30,9 @@ Public Class FormMain
 
         Next
 
-        AddHandler synchronizer.ProgressChanged, AddressOf SyncronizationProgressChanged
-        AddHandler synchronizer.ProgressCompleted, AddressOf SyncronizationProgressCompleted
-        AddHandler synchronizer.ProgressError, AddressOf SyncronizationProgressError
+        AddHandler synchronizer.ProgressChanged, AddressOf SynchronizationProgressChanged
+        AddHandler synchronizer.ProgressCompleted, AddressOf SynchronizationProgressCompleted
+        AddHandler synchronizer.ProgressError, AddressOf SynchronizationProgressError
 
         InitializeComponents()
 
@@ -49,7 +49,7 @@ Public Class FormMain
 
     End Sub
 
-    Private Sub SyncronizationProgressChanged(ByVal percent As Decimal, ByVal message As String)
+    Private Sub SynchronizationProgressChanged(ByVal percent As Decimal, ByVal message As String)
 
         ' BeginInvoke queues the update on the UI thread without waiting for it, so the
         ' synchronizer can raise this from any thread. All three events end up in SetProgressBar.
@@ -57,13 +57,13 @@ Public Class FormMain
 
     End Sub
 
-    Private Sub SyncronizationProgressCompleted(ByVal percent As Decimal, ByVal message As String)
+    Private Sub SynchronizationProgressCompleted(ByVal percent As Decimal, ByVal message As String)
 
         BeginInvoke(New ProgressCompletedDelegate(AddressOf SetProgressBar), percent, message)
 
     End Sub
 
-    Private Sub SyncronizationProgressError(ByVal percent As Decimal, ByVal message As String)
+    Private Sub SynchronizationProgressError(ByVal percent As Decimal, ByVal message As String)
 
         BeginInvoke(New ProgressErrorDelegate(AddressOf SetProgressBar), percent, message)
 
